@@ -26,6 +26,7 @@ Public Class Jobs
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Form IsNot Nothing Then Form.Dispose()
+        Application.DoEvents()
         File.Delete(Reg)
         File.Delete(Resets)
         For Each name In Files
@@ -180,17 +181,19 @@ Public Class Jobs
     End Sub
 
     <Theory>
-    <InlineData(DialogResult.OK)>
-    <InlineData(DialogResult.Cancel)>
-    Public Sub PrepareUninstall_RenamesTheFilesAndResets(result As DialogResult)
+    <InlineData(DialogResult.OK, 0)>
+    <InlineData(DialogResult.OK, 17)>
+    <InlineData(DialogResult.Cancel, 0)>
+    Public Sub PrepareUninstall_RenamesTheFilesAndResets(result As DialogResult, missing As Integer)
         Directory.CreateDirectory("/windows")
-        For Each name In Files.Skip(1)
+        Dim present = Files.Where(Function(name, i) i <> missing)
+        For Each name In present
             File.WriteAllText("/windows/" & name, name)
         Next
         Start()
         Assert.NotNull(Answer(AddressOf Form.menu_desinstala.PerformClick, result))
         Dim ok = result = DialogResult.OK
-        Assert.All(Files.Skip(1), Sub(name) Assert.Equal({Not ok, ok}, {File.Exists("/windows/" & name), File.Exists("/windows/!" & name)}))
+        Assert.All(present, Sub(name) Assert.Equal({Not ok, ok}, {File.Exists("/windows/" & name), File.Exists("/windows/!" & name)}))
         Assert.Equal(If(ok, Reset, ""), File.ReadAllText(Resets))
     End Sub
 
@@ -212,7 +215,7 @@ Public Class Jobs
 
     <Fact>
     Public Sub Exit_EndsTheProgram()
-        Assert.True(RunAlone("SE_VGA", True, "sleep 1 mousemove --window %1 100 100 sleep 0.3 mousemove --window %1 15 10 sleep 0.3 mousedown 1 sleep 0.2 mouseup 1"))
+        Assert.True(RunAlone("SE_VGA", True, "windowraise %1 sleep 1 mousemove --window %1 100 100 sleep 0.3 mousemove --window %1 15 10 sleep 0.3 mousedown 1 sleep 0.2 mouseup 1"))
     End Sub
 
     <Fact>
