@@ -33,7 +33,8 @@ static struct entry *add(const char *key, const char *name, int type) {
     return e;
 }
 
-/* Text in the file is UTF-8; REG_SZ data is UTF-16, as the program decodes it. */
+/* Values are DWORDs (dword:) or text (sz:), UTF-8 in the file and UTF-16 in REG_SZ data, as the
+ * program decodes it. */
 static void load(void) {
     const char *p = getenv("SEVGA_REGISTRY");
     FILE *f = p ? fopen(p, "r") : NULL;
@@ -48,7 +49,6 @@ static void load(void) {
             add(key, "", KEY_MARK);
         } else if (line[0] != ';' && (v = strchr(line, '='))) {
             struct entry *e;
-            int type, n;
             *v++ = 0;
             if (!strncmp(v, "dword:", 6)) {
                 unsigned int d = strtoul(v + 6, NULL, 0);
@@ -64,10 +64,6 @@ static void load(void) {
                     e->data[e->size++] = c & 0xFF;
                     e->data[e->size++] = c >> 8;
                 }
-            } else if (sscanf(v, "hex(%d):%n", &type, &n) == 1) {
-                unsigned int b;
-                e = add(key, line, type);
-                for (v += n; e->size < 1024 && sscanf(v, "%2x", &b) == 1; v += 2) e->data[e->size++] = b;
             }
         }
     }
@@ -87,7 +83,7 @@ static void save(void) {
             fprintf(f, "%s=", e->name);
             if (e->type == 4 && e->size == 4) {
                 fprintf(f, "dword:%u\n", *(unsigned int *)e->data);
-            } else if (e->type == 1) {
+            } else {
                 fputs("sz:", f);
                 for (int j = 0; j + 1 < e->size; j += 2) {
                     unsigned int c = e->data[j] | e->data[j + 1] << 8;
@@ -95,10 +91,6 @@ static void save(void) {
                     else if (c < 0x800) fprintf(f, "%c%c", 0xC0 | c >> 6, 0x80 | (c & 0x3F));
                     else fprintf(f, "%c%c%c", 0xE0 | c >> 12, 0x80 | (c >> 6 & 0x3F), 0x80 | (c & 0x3F));
                 }
-                fputc('\n', f);
-            } else {
-                fprintf(f, "hex(%d):", e->type);
-                for (int j = 0; j < e->size; j++) fprintf(f, "%02x", e->data[j]);
                 fputc('\n', f);
             }
         }

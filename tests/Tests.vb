@@ -59,11 +59,10 @@ Public Class Jobs
         Return box
     End Function
 
-    Private Function Start() As Form1
+    Private Sub Start()
         Form = New Form1
         Assert.Null(Answer(AddressOf Form.Show, DialogResult.OK))
-        Return Form
-    End Function
+    End Sub
 
     Private Function Buttons() As RadioButton()
         Return {Form.op_qvga, Form.op_vga, Form.op_vga2, Form.op_hoy_qvga, Form.op_hoy_vga}
