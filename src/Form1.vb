@@ -174,12 +174,14 @@ Partial Public Class Form1
         If OK1 = False Then
             MsgBox(MensajeSistema, MsgBoxStyle.Critical)
             Application.Exit()
+            End
         End If
         ValorActual = Registry.GetInt(Registry.RootKey.LocalMachine, "Drivers\Display\GPE", "LogicalPixelsX")
         ' A LogicalPixelsX that is missing or zero reads as 0 and is rejected.
         If ValorActual = Nothing Then
             MsgBox(MensajeVGA, MsgBoxStyle.Critical)
             Application.Exit()
+            End
         End If
 
         ' Only the two LCIDs handled in CambiaTextos are accepted. Every other value gets the
@@ -187,6 +189,7 @@ Partial Public Class Form1
         If CodIdioma <> 3082 And CodIdioma <> 1033 Then
             MsgBox("Esta aplicación solo funciona con ROMs en español o inglés." & Chr(13) & "----------" & Chr(13) & "This application works for English and Spanish ROMs only.", MsgBoxStyle.Critical)
             Application.Exit()
+            End
         End If
 
     End Sub

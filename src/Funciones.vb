@@ -59,7 +59,7 @@ Public Class Registry
         Dim handleToKey As Integer
         Dim lDispostion As Integer = 0
 
-        WinApi.RegCreateKeyEx(CInt(rootKey),
+        CreateKey = WinApi.RegCreateKeyEx(CInt(rootKey),
          keyName,
          0,
          Nothing,
@@ -81,8 +81,8 @@ Public Class Registry
 
             Dim dataString As Byte() = GetValue(rootKey, keyName, valueName)
             If dataString IsNot Nothing Then
-                ' Registry text is UTF-16, so the bytes are decoded as Unicode.
-                value = System.Text.Encoding.Unicode.GetString(dataString, 0, dataString.Length)
+                ' Registry text is UTF-16, so the bytes are decoded as Unicode, less the terminating null.
+                value = System.Text.Encoding.Unicode.GetString(dataString, 0, dataString.Length).TrimEnd(ChrW(0))
             End If
         Catch
         End Try
@@ -98,7 +98,7 @@ Public Class Registry
             ' GetBytes on an Integer always gives 4 bytes, which is the size a REG_DWORD value
             ' needs.
             dataInt = BitConverter.GetBytes(valor)
-            SetValue(rootKey, keyName, valueName, dataInt, REG_DWORD)
+            SetInt = SetValue(rootKey, keyName, valueName, dataInt, REG_DWORD)
         Catch
         End Try
     End Function
@@ -128,11 +128,12 @@ Public Class Registry
         Try
 
             ' Opening does not create the key, so CreateKey must run first or nothing is written.
-            If WinApi.RegOpenKeyEx(CInt(rootKey), keyName, 0, KEY_ALL_ACCESS, handleToOpenKey) = 0 Then
+            lResult = WinApi.RegOpenKeyEx(CInt(rootKey), keyName, 0, KEY_ALL_ACCESS, handleToOpenKey)
+            If lResult = 0 Then
                 Dim datasize As Integer = data.GetLength(0)
                 ' Empty data is never written.
                 If datasize <> 0 Then
-                    WinApi.RegSetValueEx(CInt(handleToOpenKey), valueName, 0, dataType, data, datasize)
+                    lResult = WinApi.RegSetValueEx(CInt(handleToOpenKey), valueName, 0, dataType, data, datasize)
                 End If
             End If
         Finally

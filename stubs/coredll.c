@@ -34,7 +34,7 @@ static struct entry *add(const char *key, const char *name, int type) {
 }
 
 /* Values are DWORDs (dword:) or text (sz:), UTF-8 in the file and UTF-16 in REG_SZ data, as the
- * program decodes it. */
+ * program decodes it, ending in a null as on the device. */
 static void load(void) {
     const char *p = getenv("SEVGA_REGISTRY");
     FILE *f = p ? fopen(p, "r") : NULL;
@@ -64,6 +64,7 @@ static void load(void) {
                     e->data[e->size++] = c & 0xFF;
                     e->data[e->size++] = c >> 8;
                 }
+                e->data[e->size] = e->data[e->size + 1] = 0, e->size += 2;
             }
         }
     }
@@ -87,6 +88,7 @@ static void save(void) {
                 fputs("sz:", f);
                 for (int j = 0; j + 1 < e->size; j += 2) {
                     unsigned int c = e->data[j] | e->data[j + 1] << 8;
+                    if (!c) break;
                     if (c < 0x80) fputc(c, f);
                     else if (c < 0x800) fprintf(f, "%c%c", 0xC0 | c >> 6, 0x80 | (c & 0x3F));
                     else fprintf(f, "%c%c%c", 0xE0 | c >> 12, 0x80 | (c >> 6 & 0x3F), 0x80 | (c & 0x3F));
