@@ -59,7 +59,7 @@ Public Class Registry
         Dim handleToKey As Integer
         Dim lDispostion As Integer = 0
 
-        CreateKey = WinApi.RegCreateKeyEx(CInt(rootKey),
+        CreateKey = WinApi.RegCreateKeyEx(rootKey,
          keyName,
          0,
          Nothing,
@@ -91,10 +91,8 @@ Public Class Registry
 
     Public Shared Function SetInt(ByVal rootKey As RootKey, ByVal keyName As String, ByVal valueName As String, ByVal valor As Integer) As Integer
 
-        Dim lComp = 0
         Dim dataInt As Byte() = Nothing
         Try
-            dataInt = New Byte(4 - 1) {}
             ' GetBytes on an Integer always gives 4 bytes, which is the size a REG_DWORD value
             ' needs.
             dataInt = BitConverter.GetBytes(valor)
@@ -128,16 +126,16 @@ Public Class Registry
         Try
 
             ' Opening does not create the key, so CreateKey must run first or nothing is written.
-            lResult = WinApi.RegOpenKeyEx(CInt(rootKey), keyName, 0, KEY_ALL_ACCESS, handleToOpenKey)
+            lResult = WinApi.RegOpenKeyEx(rootKey, keyName, 0, KEY_ALL_ACCESS, handleToOpenKey)
             If lResult = 0 Then
                 Dim datasize As Integer = data.GetLength(0)
                 ' Empty data is never written.
                 If datasize <> 0 Then
-                    lResult = WinApi.RegSetValueEx(CInt(handleToOpenKey), valueName, 0, dataType, data, datasize)
+                    lResult = WinApi.RegSetValueEx(handleToOpenKey, valueName, 0, dataType, data, datasize)
                 End If
             End If
         Finally
-            WinApi.RegCloseKey(CInt(handleToOpenKey))
+            WinApi.RegCloseKey(handleToOpenKey)
         End Try
         Return lResult
     End Function
@@ -151,23 +149,23 @@ Public Class Registry
         Try
 
             ' Reading does not create the key. If the key is missing, Nothing is returned.
-            If WinApi.RegOpenKeyEx(CInt(rootKey), keyName, 0, 0, handleToOpenKey) = 0 Then
+            If WinApi.RegOpenKeyEx(rootKey, keyName, 0, 0, handleToOpenKey) = 0 Then
 
                 datasize = 0
 
                 ' The first query passes no buffer and only learns the size in bytes, so the
                 ' second query gets a buffer of exactly that size.
-                WinApi.RegQueryValueEx(CInt(handleToOpenKey), valueName, 0, lPDwtype, Nothing, datasize)
+                WinApi.RegQueryValueEx(handleToOpenKey, valueName, 0, lPDwtype, Nothing, datasize)
 
                 ' A zero size leaves the result as Nothing, so callers get their default value.
                 If datasize <> 0 Then
                     dataString = New Byte(datasize - 1) {}
-                    WinApi.RegQueryValueEx(CInt(handleToOpenKey), valueName, 0, lPDwtype, dataString, datasize)
+                    WinApi.RegQueryValueEx(handleToOpenKey, valueName, 0, lPDwtype, dataString, datasize)
                 End If
             End If
         Finally
             If handleToOpenKey <> 0 Then
-                WinApi.RegCloseKey(CInt(handleToOpenKey))
+                WinApi.RegCloseKey(handleToOpenKey)
             End If
         End Try
 
