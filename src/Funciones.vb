@@ -57,7 +57,7 @@ Public Class Registry
     Public Shared Function CreateKey(ByVal rootKey As RootKey, ByVal keyName As String) As Long
 
         Dim handleToKey As Integer
-        Dim lDispostion As Integer = 0
+        Dim lDisposition As Integer = 0
 
         CreateKey = WinApi.RegCreateKeyEx(rootKey,
          keyName,
@@ -67,7 +67,7 @@ Public Class Registry
          KEY_ALL_ACCESS,
          0,
          handleToKey,
-         lDispostion
+         lDisposition
          )
         ' The handle is only needed to make sure the key exists, so it is closed right away.
         WinApi.RegCloseKey(handleToKey)
@@ -142,10 +142,10 @@ Public Class Registry
 
 
     Private Shared Function GetValue(ByVal rootKey As RootKey, ByVal keyName As String, ByVal valueName As String) As Byte()
-        Dim dataString As Byte() = Nothing
+        Dim data As Byte() = Nothing
         Dim handleToOpenKey As Integer = 0
         Dim datasize As Integer
-        Dim lPDwtype As Integer
+        Dim lpType As Integer
         Try
 
             ' Reading does not create the key. If the key is missing, Nothing is returned.
@@ -155,12 +155,12 @@ Public Class Registry
 
                 ' The first query passes no buffer and only learns the size in bytes, so the
                 ' second query gets a buffer of exactly that size.
-                WinApi.RegQueryValueEx(handleToOpenKey, valueName, 0, lPDwtype, Nothing, datasize)
+                WinApi.RegQueryValueEx(handleToOpenKey, valueName, 0, lpType, Nothing, datasize)
 
                 ' A zero size leaves the result as Nothing, so callers get their default value.
                 If datasize <> 0 Then
-                    dataString = New Byte(datasize - 1) {}
-                    WinApi.RegQueryValueEx(handleToOpenKey, valueName, 0, lPDwtype, dataString, datasize)
+                    data = New Byte(datasize - 1) {}
+                    WinApi.RegQueryValueEx(handleToOpenKey, valueName, 0, lpType, data, datasize)
                 End If
             End If
         Finally
@@ -169,7 +169,7 @@ Public Class Registry
             End If
         End Try
 
-        Return dataString
+        Return data
     End Function
 
     Public Class WinApi
