@@ -22,13 +22,13 @@ Partial Public Class Form1
     Dim CodIdioma As Int32
     Dim OpcionesIniciales As String
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btn_aplicar.Click
+    Private Sub btn_aplicar_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btn_aplicar.Click
 
         Dim ReturnValue As MsgBoxResult
-        Dim OlDndr As MsgBoxStyle
+        Dim Estilo As MsgBoxStyle
         'Variable y selección de botón numérica para versiones anteriores:
-        OlDndr = MsgBoxStyle.OkCancel + MsgBoxStyle.Exclamation
-        ReturnValue = MsgBox(MensajeConfirmacion, OlDndr, Nothing)
+        Estilo = MsgBoxStyle.OkCancel + MsgBoxStyle.Exclamation
+        ReturnValue = MsgBox(MensajeConfirmacion, Estilo, Nothing)
         ' Cancel or closing the box returns something other than Ok, and nothing is written.
         If ReturnValue <> MsgBoxResult.Ok Then Exit Sub
 
@@ -81,7 +81,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub MenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menu_general.Click
+    Private Sub menu_general_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menu_general.Click
         Application.Exit()
     End Sub
 
@@ -226,7 +226,7 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' Reads the current registry state and checks the matching radio buttons, so the form opens
-    ''' showing what is on the device. The DPI pairs checked here must match the ones Button1_Click
+    ''' showing what is on the device. The DPI pairs checked here must match the ones btn_aplicar_Click
     ''' writes, or a saved setting will not show up as selected next time.
     ''' </summary>
     Private Sub PoneValorInicial()
@@ -395,10 +395,10 @@ Partial Public Class Form1
     Private Sub menu_desinstala_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menu_desinstala.Click
 
         Dim ReturnValue As MsgBoxResult
-        Dim OlDndr As MsgBoxStyle
+        Dim Estilo As MsgBoxStyle
         'Variable y selección de botón numérica para versiones anteriores
-        OlDndr = MsgBoxStyle.OkCancel + MsgBoxStyle.Exclamation
-        ReturnValue = MsgBox(MensajeDesinstalar, OlDndr, Nothing)
+        Estilo = MsgBoxStyle.OkCancel + MsgBoxStyle.Exclamation
+        ReturnValue = MsgBox(MensajeDesinstalar, Estilo, Nothing)
         ' Nothing is renamed and the device is not restarted unless the user answers Ok.
         If ReturnValue <> MsgBoxResult.Ok Then Exit Sub
 
