@@ -187,7 +187,7 @@ Partial Public Class Form1
         ' Only the two LCIDs handled in CambiaTextos are accepted. Every other value gets the
         ' bilingual message.
         If CodIdioma <> 3082 And CodIdioma <> 1033 Then
-            MsgBox("Esta aplicación solo funciona con ROMs en español o inglés." & Chr(13) & "----------" & Chr(13) & "This application works for English and Spanish ROMs only.", MsgBoxStyle.Critical)
+            MsgBox("Esta aplicación solo funciona con ROMs en español o inglés." & vbCr & "----------" & vbCr & "This application works for English and Spanish ROMs only.", MsgBoxStyle.Critical)
             Application.Exit()
             End
         End If
@@ -317,10 +317,10 @@ Partial Public Class Form1
             menu_acerca.Text = "About"
 
             'Mensajes
-            MensajeConfirmacion = "In order to apply the changes a soft reset should be done." & Chr(13) & "Are you sure?"
+            MensajeConfirmacion = "In order to apply the changes a soft reset should be done." & vbCr & "Are you sure?"
             MensajeSistema = "This application can only run on WM2003SE."
             MensajeVGA = "This application can only run on a VGA device."
-            MensajeDesinstalar = "This option prepares the application to be uninstalled and performs a soft reset. After that, you can uninstall the application as usual or run it again to abort the uninstallation." & Chr(13) & "Proceed now?"
+            MensajeDesinstalar = "This option prepares the application to be uninstalled and performs a soft reset. After that, you can uninstall the application as usual or run it again to abort the uninstallation." & vbCr & "Proceed now?"
             MensajeCopyright = "© 2004 by Jordan Vale"
 
         Else        'Instrucciones para idiomas distintos al inglés
@@ -343,10 +343,10 @@ Partial Public Class Form1
             menu_acerca.Text = "Acerca de"
 
             'Mensajes
-            MensajeConfirmacion = "Para aplicar los cambios debe hacerse un soft reset." & Chr(13) & "¿Estas seguro?"
+            MensajeConfirmacion = "Para aplicar los cambios debe hacerse un soft reset." & vbCr & "¿Estas seguro?"
             MensajeSistema = "Esta aplicación solo puede ejecutarse en WM2003SE."
             MensajeVGA = "Esta aplicación solo puede ejecutarse en un dispositivo VGA."
-            MensajeDesinstalar = "Esta opción prepara la aplicación para desinstalarse y hace un soft reset. Después de eso, puedes desinstalar la aplicacion normalmente o ejecutarla de nuevo para cancelar la desinstalación." & Chr(13) & "¿Procedo ahora?"
+            MensajeDesinstalar = "Esta opción prepara la aplicación para desinstalarse y hace un soft reset. Después de eso, puedes desinstalar la aplicacion normalmente o ejecutarla de nuevo para cancelar la desinstalación." & vbCr & "¿Procedo ahora?"
             MensajeCopyright = "© 2004 por Jordan Vale"
         End If
 
@@ -412,7 +412,7 @@ Partial Public Class Form1
 
     Private Sub menu_acerca_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menu_acerca.Click
 
-        MsgBox("SE_VGA v1.0(DEMO)" & Chr(13) & Chr(13) & MensajeCopyright, MsgBoxStyle.Information, menu_acerca.Text)
+        MsgBox("SE_VGA v1.0(DEMO)" & vbCr & vbCr & MensajeCopyright, MsgBoxStyle.Information, menu_acerca.Text)
     End Sub
 
 End Class
